@@ -1,0 +1,4 @@
+Partial Public Class clsSequencer
+    Sub ReadSeqConfig(f As String)
+    End Sub
+End Class

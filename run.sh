@@ -11,6 +11,9 @@ build() {
     dotnet build B310.slnx -nologo -v q
 }
 
+# One build or test run at a time in this tree.
+exec 9>"${TMPDIR:-/tmp}/b310-run.lock"; flock 9
+
 case "${1:-}" in
     build) build ;;
     test)

@@ -595,6 +595,8 @@ Friend Class clsB310ModbusSlv
                     MsgLen = 6  'Func 3 returns header only
                 ElseIf Func = 16 Then
                     MsgLen = 7 + Msg(6)
+                Else
+                    MsgLen = 6
                 End If
                 Call CalcCRC16(Msg, MsgLen, bCRC)
                 If Msg(MsgLen) <> bCRC(0) Or Msg(MsgLen + 1) <> bCRC(1) Then
@@ -680,7 +682,7 @@ Friend Class clsB310ModbusSlv
                 'Read Current Value  for Loop 0 thru 31
                 LpIdx = Addr \ 2
                 byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).CurrValue)
-                If Addr = Addr \ 2 * 2 Then
+                If Addr = (Addr \ 2) * 2 Then
                     Return byt4x(2) + (256 * byt4x(3))
                 Else
                     Return byt4x(0) + (256 * byt4x(1))
@@ -689,7 +691,7 @@ Friend Class clsB310ModbusSlv
                 'Read Current Value  for Loop 0 thru 31
                 LpIdx = (Addr - 2560) \ 2
                 byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).CurrValue)
-                If Addr = Addr \ 2 * 2 Then
+                If Addr = (Addr \ 2) * 2 Then
                     Return byt4x(2) + (256 * byt4x(3))
                 Else
                     Return byt4x(0) + (256 * byt4x(1))
@@ -698,7 +700,7 @@ Friend Class clsB310ModbusSlv
                 'Read SetPointfrom Loops 0 thru 31
                 LpIdx = (Addr - 64) \ 2
                 byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).SetPoint)
-                If Addr = Addr \ 2 * 2 Then
+                If Addr = (Addr \ 2) * 2 Then
                     Return byt4x(2) + (256 * byt4x(3))
                 Else
                     Return byt4x(0) + (256 * byt4x(1))
@@ -707,7 +709,7 @@ Friend Class clsB310ModbusSlv
                 'Read Output from Loops 0 thru 31
                 LpIdx = (Addr - 128) \ 2
                 byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).OutPercent)
-                If Addr = Addr \ 2 * 2 Then
+                If Addr = (Addr \ 2) * 2 Then
                     Return byt4x(2) + (256 * byt4x(3))
                 Else
                     Return byt4x(0) + (256 * byt4x(1))
@@ -716,7 +718,7 @@ Friend Class clsB310ModbusSlv
                 'Rrad Integral Value from Loops 0 thru 31
                 LpIdx = (Addr - 192) \ 2
                 byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).Integral)
-                If Addr = Addr \ 2 * 2 Then
+                If Addr = (Addr \ 2) * 2 Then
                     Return byt4x(2) + (256 * byt4x(3))
                 Else
                     Return byt4x(0) + (256 * byt4x(1))
@@ -725,7 +727,7 @@ Friend Class clsB310ModbusSlv
                 'Rrad Span Cal Gain from Loops 0 thru 31
                 LpIdx = (Addr - 384) \ 2
                 byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).CalSpanGain)
-                If Addr = Addr \ 2 * 2 Then
+                If Addr = (Addr \ 2) * 2 Then
                     Return byt4x(2) + (256 * byt4x(3))
                 Else
                     Return byt4x(0) + (256 * byt4x(1))
@@ -734,7 +736,7 @@ Friend Class clsB310ModbusSlv
                 'Rrad Zero Standard from Loops 0 thru 31
                 LpIdx = (Addr - 448) \ 2
                 byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).ZeroStandard)
-                If Addr = Addr \ 2 * 2 Then
+                If Addr = (Addr \ 2) * 2 Then
                     Return byt4x(2) + (256 * byt4x(3))
                 Else
                     Return byt4x(0) + (256 * byt4x(1))
@@ -976,7 +978,7 @@ Friend Class clsB310ModbusSlv
                 If J = 0 Then
                     'Read Filter Gain into registers 0-39
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).FilterGain)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -984,7 +986,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 1 Then
                     'Read Filter Band from loops  into registers 40-79
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).FilterBand)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -993,7 +995,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 2 Then
                     'Read Deadband from loops  into registers 80-119
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).DeadBand)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1002,7 +1004,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 3 Then
                     'Read Setpoint Low Limit from loops  into registers 120-159
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).SPLowLimit)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1011,7 +1013,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 4 Then
                     'Read Setpoint High Limit from loops  into registers 160-199
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).SPHighLimit)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1020,7 +1022,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 5 Then
                     'Read Proportional Gain from loops into registers 200-239
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).PGain)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1029,7 +1031,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 6 Then
                     'Read Integral Gain from loops into registers 240-279
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).IGain)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1038,7 +1040,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 7 Then
                     'Read Differential Gain from loops into registers 280-319
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).DGain)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1047,7 +1049,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 8 Then
                     'Read Cascade Gain from loops into registers 320-359
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).CascadeGain)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1056,7 +1058,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 9 Then
                     'Read Cascade Offset from loops into registers 360-399
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).CascadeOffset)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1064,7 +1066,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 10 Then
                     ' Read Abs Low Limit into registers 400-439
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).ABSLowLimit)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1072,7 +1074,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 11 Then
                     'Read Abs High Limit from loops into registers 440-479
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).ABSHighLimit)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1080,7 +1082,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 12 Then
                     'Read Normalizing Constant from COA loops into registers 480-519
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).NormConst)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1088,7 +1090,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 13 Then
                     'Read Cascade Linearity from loops into registers 520-559
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).CascadeLinearity)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1096,7 +1098,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 14 Then
                     'Read Cascade LO Lim from loops into registers 560-599
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).CascadeLoLim)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1104,7 +1106,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 15 Then
                     'Read Cascade HI Lim from loops into registers 600-639
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).CascadeHiLim)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1112,7 +1114,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 16 Then
                     'Read Cal Flow Rate from loops into registers 640-679
                     byt4x = System.BitConverter.GetBytes(CSng(moController.Loops(LpIdx).PumpCalFlowRate))
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1120,7 +1122,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 17 Then
                     'Read Total Flow Rate from loops into Registers 680-719
                     byt4x = System.BitConverter.GetBytes(CSng(moController.Loops(LpIdx).PumpTotalFlowRate))
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1128,7 +1130,7 @@ Friend Class clsB310ModbusSlv
                 ElseIf J = 18 Then
                     'Read Output Multiplier from loops into Registers 720-759
                     byt4x = System.BitConverter.GetBytes(moController.Loops(LpIdx).OutputMult)
-                    If Addr = Addr \ 2 * 2 Then
+                    If Addr = (Addr \ 2) * 2 Then
                         Return byt4x(2) + (256 * byt4x(3))
                     Else
                         Return byt4x(0) + (256 * byt4x(1))
@@ -1162,7 +1164,7 @@ Friend Class clsB310ModbusSlv
             ElseIf Addr >= 64 And Addr < 128 Then
                 'Write SetPointfrom Loops To thru 31
                 B = (Addr - 64) \ 2
-                If Addr = Addr \ 2 * 2 Then
+                If Addr = (Addr \ 2) * 2 Then
                     WrRegData = Data
                     WrRegAddr = Addr
                 Else
@@ -1406,7 +1408,7 @@ Friend Class clsB310ModbusSlv
                 'Write 32 integer values from Loops To thru 31
                 B = (Addr - 2816) \ 40
                 J = ((Addr - 2816) Mod 40) \ 2
-                If Addr = Addr \ 2 * 2 Then
+                If Addr = (Addr \ 2) * 2 Then
                     WrRegData = Data
                     WrRegAddr = Addr
                 Else

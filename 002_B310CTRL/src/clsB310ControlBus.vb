@@ -541,6 +541,7 @@ Partial Public Class clsB310ControlBus
             Call objRS232.Read()
 
             If (objRS232.CommTimeoutFlag = True) Then
+                objRS232.CommTimeoutFlag = False
                 objRS232.Timeout = 40
                 Me.mbCommPauseReq = False
                 Me.mbCommPauseAck = False
@@ -549,6 +550,7 @@ Partial Public Class clsB310ControlBus
 
             ' Communication Error
             If (objRS232.CommErrorFlag = True) Then
+                objRS232.CommErrorFlag = False
                 objRS232.Timeout = 40
                 Me.mbCommPauseReq = False
                 Me.mbCommPauseAck = False
@@ -709,6 +711,7 @@ ErrExit:
             Call objRS232.Read()
 
             If (objRS232.CommTimeoutFlag = True) Then
+                objRS232.CommTimeoutFlag = False
                 Me.mbCommPauseReq = False
                 Me.mbCommPauseAck = False
                 Return Nothing
@@ -716,6 +719,7 @@ ErrExit:
 
             ' Communication Error
             If (objRS232.CommErrorFlag = True) Then
+                objRS232.CommErrorFlag = False
                 Me.mbCommPauseReq = False
                 Me.mbCommPauseAck = False
                 Return Nothing

@@ -107,7 +107,6 @@ Public Class clsB310Controller
             End If
             If ScadaPort.mSCADAPort IsNot Nothing Then
                 ScadaPort.mSCADAPort.RmvController()
-                ScadaPort.mSCADAPort = Nothing
             End If
             If Not objModSlave Is Nothing Then
                 objModSlave.Dispose()

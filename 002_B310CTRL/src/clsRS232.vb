@@ -34,7 +34,7 @@ Public Class clsRS232
            (ByVal lpEventAttributes As Int32, _
             ByVal bManualReset As Int32, _
             ByVal bInitialState As Int32, _
-            ByVal lpName As String) As Int32
+            <MarshalAs(UnmanagedType.LPStr)> ByVal lpName As String) As Int32
 
     Private Declare Function CreateFile Lib "kernel32.dll" _
            (ByVal lpFileName As String, _

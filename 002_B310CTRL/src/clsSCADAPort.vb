@@ -283,6 +283,7 @@ Public Class clsSCADAPort
                         mTCPSCADAComm.Dispose()
                         mTCPSCADAComm = Nothing
                     End If
+                    ScadaPort.mSCADAPort = Nothing
                 End If
             End If
         Catch ex As Exception

@@ -208,9 +208,9 @@ Public Class frmCGSynoptic
 
                 Gauge.PV = FormatDecimal(0, lpnum, CStr(goLoops(0, lpnum).CurrValue))
                 Gauge.Mode = goLoops(0, lpnum).ControlMode
-                ' Analog output loops on output device 1 show mode 0 when GasMixMode is 1,
-                ' whatever their ControlMode.
-                If goLoops(0, lpnum).LoopType = B310CTRL.clsB310Loop.LpType.ltanalogoutput And goLoops(0, lpnum).OutputADevice = 1 And _
+                ' Gas loops on output device 1 (nitrogen, which gas-mix mode 1 does not mix) show
+                ' mode 0 when GasMixMode is 1, whatever their ControlMode.
+                If goLoops(0, lpnum).LoopType = B310CTRL.clsB310Loop.LpType.LT_GAS And goLoops(0, lpnum).OutputADevice = 1 And _
                      UnitIni(0).GasMixMode = 1 Then
                     Gauge.Mode = 0
                 End If

@@ -175,6 +175,7 @@ Partial Public Class clsSequencer
     ''' </summary>
     Public Sub Abort()
         mPhaseNum = mPhases(mPhaseNum - 1).AbortPhase
+        mPhaseTimer = 0
         If mSeqFile <> "" Then
             WriteSeqConfig(mSeqFile)
         End If 'If..Then

@@ -1,4 +1,0 @@
-Partial Public Class clsSequencer
-    Sub ReadSeqConfig(f As String)
-    End Sub
-End Class

@@ -23,7 +23,10 @@ case "${1:-}" in
     test)
         build
         cd bin
-        xvfb-run -a mono "$XUNIT" Tests.dll -noshadow ${2:+-method "$2"} ;;
+        # In a network namespace of their own the tests reach loopback only (the host name's
+        # first address, where TCPSCADAComm listens, is then 127.0.0.1).
+        unshare -n sh -c 'ip link set lo up && exec "$@"' sh \
+            xvfb-run -a mono "$XUNIT" Tests.dll -noshadow ${2:+-method "$2"} ;;
     start)
         build
         exec 9>&-

@@ -45,104 +45,49 @@ Partial Public Class clsB310Loop
     ''' Output A by the rules of AssignInputDev. The channel freed is driven to zero by its module.
     ''' </summary>
     Public Function AssignOutputDevA(ByVal ModNum As Integer, ByVal Device As Integer, ByVal OutputType As OutType) As Boolean
-        Dim eType As OutType
-        Dim bTaken As Boolean = False
-
-        Try
-            mMutex.WaitOne()
-            If moController.HdwModules(miOutAModule) IsNot Nothing Then
-                moController.HdwModules(miOutAModule).FreeOutputDevice(miOutADev)
-            End If
-            miOutAModule = -1
-            miOutADev = -1
-            meOutTypeA = OutType.OT_NONE
-
-            If OutputType = OutType.OT_NONE Then
-                bTaken = True
-            ElseIf moController.HdwModules(ModNum) IsNot Nothing Then
-                eType = moController.HdwModules(ModNum).AssignOutputDevice(Device, miLpNumber, "OutputA")
-                If eType = OutputType Then
-                    miOutAModule = ModNum
-                    miOutADev = Device
-                    meOutTypeA = OutputType
-                    bTaken = True
-                ElseIf eType <> OutType.OT_NONE Then
-                    moController.HdwModules(ModNum).FreeOutputDevice(Device)
-                End If
-            End If
-            mMutex.ReleaseMutex()
-        Catch ex As Exception
-            If ActivityLog.Logger IsNot Nothing Then
-                ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.ToString() & " " & ex.StackTrace)
-            End If
-            mMutex.ReleaseMutex()
-        End Try
-        Return bTaken
+        Return AssignOutput(miOutAModule, miOutADev, meOutTypeA, ModNum, Device, OutputType, "OutputA")
     End Function
 
     ''' <summary>
     ''' Output B by the rules of AssignOutputDevA.
     ''' </summary>
     Public Function AssignOutputDevB(ByVal ModNum As Integer, ByVal Device As Integer, ByVal OutputType As OutType) As Boolean
-        Dim eType As OutType
-        Dim bTaken As Boolean = False
-
-        Try
-            mMutex.WaitOne()
-            If moController.HdwModules(miOutBModule) IsNot Nothing Then
-                moController.HdwModules(miOutBModule).FreeOutputDevice(miOutBDev)
-            End If
-            miOutBModule = -1
-            miOutBDev = -1
-            meOutTypeB = OutType.OT_NONE
-
-            If OutputType = OutType.OT_NONE Then
-                bTaken = True
-            ElseIf moController.HdwModules(ModNum) IsNot Nothing Then
-                eType = moController.HdwModules(ModNum).AssignOutputDevice(Device, miLpNumber, "OutputB")
-                If eType = OutputType Then
-                    miOutBModule = ModNum
-                    miOutBDev = Device
-                    meOutTypeB = OutputType
-                    bTaken = True
-                ElseIf eType <> OutType.OT_NONE Then
-                    moController.HdwModules(ModNum).FreeOutputDevice(Device)
-                End If
-            End If
-            mMutex.ReleaseMutex()
-        Catch ex As Exception
-            If ActivityLog.Logger IsNot Nothing Then
-                ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.ToString() & " " & ex.StackTrace)
-            End If
-            mMutex.ReleaseMutex()
-        End Try
-        Return bTaken
+        Return AssignOutput(miOutBModule, miOutBDev, meOutTypeB, ModNum, Device, OutputType, "OutputB")
     End Function
 
     ''' <summary>
     ''' Auxiliary output by the rules of AssignOutputDevA.
     ''' </summary>
     Public Function AssignAuxOutDev(ByVal ModNum As Integer, ByVal Device As Integer, ByVal OutputType As OutType) As Boolean
+        Return AssignOutput(miAuxModule, miAuxOutDev, meAuxOutType, ModNum, Device, OutputType, "AuxOut")
+    End Function
+
+    ''' <summary>
+    ''' Frees the output channel held in iModule / iDev, then claims channel Device of module
+    ''' ModNum for the use sUse and records module, device and type in the same fields.
+    ''' </summary>
+    Private Function AssignOutput(ByRef iModule As Integer, ByRef iDev As Integer, ByRef eOutType As OutType, _
+                                  ByVal ModNum As Integer, ByVal Device As Integer, ByVal OutputType As OutType, ByVal sUse As String) As Boolean
         Dim eType As OutType
         Dim bTaken As Boolean = False
 
         Try
             mMutex.WaitOne()
-            If moController.HdwModules(miAuxModule) IsNot Nothing Then
-                moController.HdwModules(miAuxModule).FreeOutputDevice(miAuxOutDev)
+            If moController.HdwModules(iModule) IsNot Nothing Then
+                moController.HdwModules(iModule).FreeOutputDevice(iDev)
             End If
-            miAuxModule = -1
-            miAuxOutDev = -1
-            meAuxOutType = OutType.OT_NONE
+            iModule = -1
+            iDev = -1
+            eOutType = OutType.OT_NONE
 
             If OutputType = OutType.OT_NONE Then
                 bTaken = True
             ElseIf moController.HdwModules(ModNum) IsNot Nothing Then
-                eType = moController.HdwModules(ModNum).AssignOutputDevice(Device, miLpNumber, "AuxOut")
+                eType = moController.HdwModules(ModNum).AssignOutputDevice(Device, miLpNumber, sUse)
                 If eType = OutputType Then
-                    miAuxModule = ModNum
-                    miAuxOutDev = Device
-                    meAuxOutType = OutputType
+                    iModule = ModNum
+                    iDev = Device
+                    eOutType = OutputType
                     bTaken = True
                 ElseIf eType <> OutType.OT_NONE Then
                     moController.HdwModules(ModNum).FreeOutputDevice(Device)

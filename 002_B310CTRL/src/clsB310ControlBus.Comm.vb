@@ -104,34 +104,28 @@ Partial Public Class clsB310ControlBus
     ''' Reads the inputs of the active modules that have inputs on the four controllers.
     ''' </summary>
     Private Sub GetInputs()
-        Dim loHdw As clsB310HdwModule
-        Try
-            For liCtrl As Integer = 0 To 3
-                For liMod As Integer = 0 To 11
-                    loHdw = objControllers(liCtrl)(liMod)
-                    If loHdw.HasInputs And loHdw.Active Then
-                        DoModuleFunction(1, liCtrl, liMod, loHdw)
-                    End If
-                Next
-            Next
-        Catch ex As Exception
-            If Not ActivityLog.Logger Is Nothing Then
-                ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.ToString & " " & ex.StackTrace)
-            End If
-        End Try
+        PollModules(1)
     End Sub
 
     ''' <summary>
     ''' Writes the outputs of the active modules that have outputs on the four controllers.
     ''' </summary>
     Private Sub SetOutputs()
+        PollModules(2)
+    End Sub
+
+    ''' <summary>
+    ''' Sends function 1 (inputs) or 2 (outputs) to each active module of the four controllers
+    ''' that has inputs or outputs to match.
+    ''' </summary>
+    Private Sub PollModules(ByVal FunctionNum As Integer)
         Dim loHdw As clsB310HdwModule
         Try
             For liCtrl As Integer = 0 To 3
                 For liMod As Integer = 0 To 11
                     loHdw = objControllers(liCtrl)(liMod)
-                    If loHdw.HasOutputs And loHdw.Active Then
-                        DoModuleFunction(2, liCtrl, liMod, loHdw)
+                    If loHdw.Active And ((FunctionNum = 1 And loHdw.HasInputs) Or (FunctionNum = 2 And loHdw.HasOutputs)) Then
+                        DoModuleFunction(FunctionNum, liCtrl, liMod, loHdw)
                     End If
                 Next
             Next

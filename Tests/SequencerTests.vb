@@ -201,6 +201,15 @@ Public Class SequencerTests
                 c.PauseControlThread = False
                 Assert.True(StandIn.WaitFor(Function() seq.CurrentPhase = 3))
                 c.SeqCtrlr = Nothing
+
+                ' Reloaded from its file, the sequence drives the module again.
+                seq.Abort()                                            ' Heat aborts to Drain
+                seq.TickNSecond(1)                                     ' -> Idle: V-1 OFF
+                seq.ReConfig(f)
+                seq.Start()
+                seq.TickNSecond(1)                                     ' Fill: V-1 ON 25 %
+                Assert.Equal(2, seq.CurrentPhase)
+                Assert.Equal(25.0F, m4.GetSPWMOutPct(0))
             End Using
         Finally
             File.Delete(f)

@@ -153,6 +153,12 @@ Partial Public Class clsSequencer
         End If
 
         ReadSeqConfig(SeqCfgFile)
+        ' The reloaded outputs need the instrument object too, as in New.
+        If Not (mOutputs Is Nothing) Then
+            For LCV = 0 To UBound(mOutputs)
+                mOutputs(LCV).Ctrlr = mCtrlrObj
+            Next 'LCV
+        End If
     End Sub 'ReConfig
 
     ''' <summary>

@@ -83,7 +83,7 @@ Public Module QUAVOVEXController
     Public Sub StartController()
         Dim Board As Dictionary(Of String, String)
 
-        goLogger = New clsQUAVOVEXEventLogger("", "DORVONIA started ")
+        goLogger = New clsQUAVOVEXEventLogger(ConfigurationManager.AppSettings("LogFile"), "DORVONIA started ")
         Board = ReadIni(UnitFile(0, "board.ini"))
         goCtrlBus = New clsB310ControlBus(IniNum(Board, "Control", "CommPort", 1), IniNum(Board, "Control", "Baudrate", 19200))
         SetupUnit(goCtrlBus(0))

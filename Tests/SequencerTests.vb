@@ -210,6 +210,11 @@ Public Class SequencerTests
                 seq.TickNSecond(1)                                     ' Fill: V-1 ON 25 %
                 Assert.Equal(2, seq.CurrentPhase)
                 Assert.Equal(25.0F, m4.GetSPWMOutPct(0))
+
+                ' Maintenance of an output on a module index the controller lacks sends nothing.
+                seq(1).OutMod = 12
+                seq(1).MaintMode = 1
+                Assert.True(seq.IsMaintMode())
             End Using
         Finally
             File.Delete(f)

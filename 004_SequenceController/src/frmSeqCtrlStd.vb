@@ -312,7 +312,7 @@ Public Class clsOutputCtrl
             ' override stays in force until ReleaseOutput or OverrideOutput runs.
             If mMaintMode = 1 Then          'Maint mode #1 = ON
                 If mOutMod >= 0 And mOutDev >= 0 Then
-                    If Not moCtrlr Is Nothing Then
+                    If Not moCtrlr Is Nothing AndAlso Not moCtrlr.HdwModules(mOutMod) Is Nothing Then
                         With moCtrlr.HdwModules(mOutMod)
                             .OverrideSPWM(mOutDev, mPeriod, 0)
                         End With
@@ -320,7 +320,7 @@ Public Class clsOutputCtrl
                 End If
             ElseIf mMaintMode = 2 Then      'Maint mode #2 = OFF
                 If mOutMod >= 0 And mOutDev >= 0 Then
-                    If Not moCtrlr Is Nothing Then
+                    If Not moCtrlr Is Nothing AndAlso Not moCtrlr.HdwModules(mOutMod) Is Nothing Then
                         With moCtrlr.HdwModules(mOutMod)
                             .OverrideSPWM(mOutDev, mPeriod, mPeriod)
                         End With

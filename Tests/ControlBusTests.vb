@@ -24,16 +24,36 @@ Public Class ControlBusTests
 
     <Fact>
     Public Sub ControllerAndAnsweringModulesGoActive()
-        Using s As New StandIn("unit0=0,1,3,8;fw.0.3=1.6;unit8=1", False)
-            ' Found by the info scan at the start, long before the 60th tick (15 s).
-            Assert.True(StandIn.WaitFor(Function() s.Bus(0)(8).Active, 10000))
-            Assert.True(StandIn.WaitFor(Function() s.Bus.NewHardware(1).Active))
-            Assert.True(s.Bus(0)(0).Active And s.Bus(0)(1).Active And s.Bus(0)(3).Active)
-            Assert.False(s.Bus(0)(2).Active)
-            Assert.False(s.Bus(1).Active)
-            ' The info a module sent: the gas mix firmware above 1.5 adds its four outputs.
-            Assert.Equal(1.6F, s.Bus(0)(3).FWRev)
-            Assert.Equal(31, UBound(s.Bus(0)(3).Outputs))
+        ' The firmware revision reads the same where the decimal separator is a comma.
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Using s As New StandIn("unit0=0,1,3,8;fw.0.3=1.6;unit8=1,3;fw.8.3=1.2", False)
+                ' Found by the info scan at the start, long before the 60th tick (15 s).
+                Assert.True(StandIn.WaitFor(Function() s.Bus(0)(8).Active, 10000))
+                Assert.True(StandIn.WaitFor(Function() s.Bus.NewHardware(1).Active And s.Bus.NewHardware(3).Active))
+                Assert.True(s.Bus(0)(0).Active And s.Bus(0)(1).Active And s.Bus(0)(3).Active)
+                Assert.False(s.Bus(0)(2).Active)
+                Assert.False(s.Bus(1).Active)
+                ' The info a module sent: the gas mix firmware above 1.5 adds its four outputs.
+                Assert.Equal(1.6F, s.Bus(0)(3).FWRev)
+                Assert.Equal(31, UBound(s.Bus(0)(3).Outputs))
+                Assert.Equal(1.2F, s.Bus.NewHardware(3).FWRev)
+                Assert.Equal(15, UBound(s.Bus.NewHardware(3).Outputs))
+            End Using
+        Finally
+            Globalization.CultureInfo.DefaultThreadCurrentCulture = Nothing
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ControlIntervalRunsNoPassOnAnInactiveController()
+        Using s As New StandIn("unit0=0")
+            ' Unit 1 does not answer; the new-hardware slot has no control timer or Modbus slave.
+            s.Bus(1).ControlTimerInterval = 100
+            s.Bus.NewHardware.ControlTimerInterval = 100
+            Assert.Equal(0, s.Bus.NewHardware.ModbusAddress)
+            Threading.Thread.Sleep(1000)
+            Assert.Equal(0L, s.Bus(1).ControlPassCount)
         End Using
     End Sub
 

@@ -90,9 +90,11 @@ Public Class ScadaTests
 
     ''' <summary>
     ''' A master on the link reads loop 0 (value, setpoint, output, name, mode) and writes its
-    ''' setpoint, mode and gain, a gas loop's mode (all gas loops follow) and an agitation loop's
-    ''' cascade linearity; the writes land in board.ini / calibration.ini around the lines already
-    ''' there. Frames for another address or with a bad CRC get no reply, function 4 gets 0x84.
+    ''' setpoint, mode and gain, a gas loop's mode (all gas loops follow), a mix loop's mode (the mix
+    ''' loops of its gas follow) and an agitation loop's cascade linearity; the writes land in
+    ''' board.ini / calibration.ini around the lines already there. Controller 3 answers at its own
+    ''' address. Frames for another address or with a bad CRC get no reply, function 4 gets 0x84.
+    ''' A socket listener on a port in use logs its failure once and stops.
     ''' </summary>
     <Theory>
     <InlineData("Socket")>
@@ -106,7 +108,7 @@ Public Class ScadaTests
         Directory.CreateDirectory(sUnit)
         File.WriteAllLines(sBoard, New String() {"[Control]", "CommPort=1", "", "[Loop0]", "Name=Temp", "ControlMode=2", "", "[Loop5]", "Name=Spare"})
         Try
-            Using s As New StandIn("unit0=0;in.0.0=52,18")
+            Using s As New StandIn("unit0=0,5,7,8,9;in.0.0=52,18")
                 Dim oCtrl As clsB310Controller = s.Bus(0)
                 With oCtrl.Loops(0)
                     .LpName = "Temp"
@@ -121,15 +123,29 @@ Public Class ScadaTests
                 oCtrl.Loops(1).LoopType = clsB310Loop.LpType.LT_GAS
                 oCtrl.Loops(2).LoopType = clsB310Loop.LpType.LT_GAS
                 oCtrl.Loops(3).LoopType = clsB310Loop.LpType.LT_AGIT
+                ' Mix loops (analog inputs 4 and 5 in gas mix mode 5 with two TMFCs): 4 and 6 air, 5 oxygen.
+                oCtrl.GasMixMode = 5
+                For Each aiLoop As Integer() In New Integer()() {New Integer() {4, 5, 4}, New Integer() {5, 5, 5}, New Integer() {6, 7, 4}}
+                    oCtrl.Loops(aiLoop(0)).LoopType = clsB310Loop.LpType.LT_ANALOG
+                    Assert.True(oCtrl.Loops(aiLoop(0)).AssignInputDev(aiLoop(1), aiLoop(2), clsB310Loop.InType.IT_ANALOG))
+                Next
+                Assert.True(StandIn.WaitFor(Function() oCtrl.GetNumTMFCs() = 2))
                 Assert.True(StandIn.WaitFor(Function() Math.Abs(oCtrl.Loops(0).CurrValue - 46.6F) < 0.01 And oCtrl.Loops(0).OutPercent = 37.5F))
 
                 Dim oPort As clsSCADAPort = oCtrl.SCADAPortObj
                 oPort.SCADAMode = "Modbus"
                 oCtrl.ModbusAddress = 7
+                s.Bus(3).ModbusAddress = 9
                 If sConnection = "Socket" Then
-                    oListener = New TcpListener(IPAddress.Loopback, 0)
+                    Dim sLog As String = Path.GetTempFileName()
+                    Dim oLog As New clsQUAVOVEXEventLogger(sLog, "")
+                    oListener = New TcpListener(Dns.GetHostByName(Dns.GetHostName()).AddressList(0), 0)
                     oListener.Start()
                     oPort.SCADATCPPort = CType(oListener.LocalEndpoint, IPEndPoint).Port
+                    oPort.SCADAConnection = "Socket"
+                    Threading.Thread.Sleep(1000)
+                    Assert.Equal(1, System.Text.RegularExpressions.Regex.Matches(File.ReadAllText(sLog), "ERROR: ").Count)
+                    File.Delete(sLog)
                     oListener.Stop()
                     oListener = Nothing
                     oPort.SCADAConnection = "Socket"
@@ -183,9 +199,13 @@ Public Class ScadaTests
                 ' Gas loop 1 to mode 7: loop 2 follows (a batch); agitation loop 3 linearity 1.0 (2816 + 120 + 26).
                 Assert.NotNull(Exchange(oSock, Frame(7, 6, Hi(1573), Lo(1573), 0, 7)))
                 Assert.Equal(clsB310Loop.ContMode.CM_4GAS, oCtrl.Loops(2).ControlMode)
+                Assert.NotNull(Exchange(oSock, Frame(7, 6, Hi(1669), Lo(1669), 0, 2)))
+                Assert.Equal(clsB310Loop.ContMode.CM_MANUAL, oCtrl.Loops(6).ControlMode)
+                Assert.Equal(clsB310Loop.ContMode.CM_OFF, oCtrl.Loops(5).ControlMode)
                 Dim abLin() As Byte = FloatBytes(1.0F)
                 Assert.NotNull(Exchange(oSock, Frame(7, 16, Hi(2962), Lo(2962), 0, 2, 4, abLin(0), abLin(1), abLin(2), abLin(3))))
 
+                Assert.Equal(Frame(9, 3, 4, 0, 0, 0, 0), Exchange(oSock, Frame(9, 3, 0, 0, 0, 2)))
                 ' No reply for another address or a bad CRC; function 4 gets the exception reply.
                 Assert.Null(Exchange(oSock, Frame(8, 3, 0, 0, 0, 2), 1500))
                 Dim abBad() As Byte = Frame(7, 3, 0, 0, 0, 2)

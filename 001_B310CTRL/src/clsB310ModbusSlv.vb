@@ -1204,7 +1204,7 @@ Friend Class clsB310ModbusSlv
                             'Change the mode for all other Mixloops that is assigned to the 
                             'same gas as this Mix loop is assigned to.
                             For GasIdx As Integer = 0 To 31
-                                If (moController.Loops(GasIdx).GetMixLoopGas(GasIdx) >= 0) And (GasIdx <> B) Then
+                                If (moController.Loops(GasIdx).GetMixLoopGas(GasIdx) = moController.Loops(B).GetMixLoopGas(B)) And (GasIdx <> B) Then
                                     moController.Loops(GasIdx).ControlMode = CType(Data, ContMode)
                                     Call ScadaPort.SaveDBValue(moController, GasIdx, "ControlMode", Data, False)
                                 End If

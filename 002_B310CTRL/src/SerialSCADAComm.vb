@@ -32,7 +32,7 @@ Class SerialSCADAComm
         Set(ByVal Value As Integer)
             Try
                 If Value < 1 Then
-                    Value = 99
+                    Value = 1
                 End If
                 If Value > 99 Then
                     Value = 99

@@ -117,13 +117,16 @@ Class TCPSCADAComm
             If Not (ActivityLog.Logger Is Nothing) Then
                 ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.ToString & " " & ex.StackTrace)
             End If
+            ' A listener that did not start accepts nothing: setting the connection again makes
+            ' a new one.
+            Exit Sub
         End Try
         While StopThrd = False
             Try
                 sckObj = objListener.AcceptSocket()
                 blConnected = True
                 iTimer = 0
-                Do While blConnected
+                Do While blConnected And Not StopThrd
                     Try
                         abReceivedData = Nothing
                         iRcvByteCount = sckObj.Available
@@ -158,6 +161,9 @@ Class TCPSCADAComm
                         End If
 
                     Catch ex As Exception
+                        If Not (ActivityLog.Logger Is Nothing) Then
+                            ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.ToString & " " & ex.StackTrace)
+                        End If
                         blConnected = False
                     End Try
                 Loop

@@ -471,9 +471,9 @@ Partial Public Class clsB310ControlBus
             If mbSoftRTS = True Then
                 ' With SoftRTS the frame gets trailing filler bytes after the CRC. Without it the
                 ' frame is exactly 70 bytes: 4 header bytes, 64 data bytes and 2 CRC bytes.
-                abMessage = New Byte(84) {}
+                abMessage = New Byte(83) {}
             Else
-                abMessage = New Byte(70) {}
+                abMessage = New Byte(69) {}
             End If
 
 
@@ -1650,6 +1650,7 @@ ErrExit:
             If objRS232.CommTxDoneFlag = False Then
                 ' Handle this as a Failure to communicate
                 ModbusError("No Transmit Complete Event", objHdw, ControlNum)
+                Exit Sub
             End If
             objRS232.CommTxDoneFlag = False
 
@@ -1975,6 +1976,7 @@ ErrExit:
         If objRS232.CommTxDoneFlag = False Then
             ' Handle this as a Failure to communicate
             ModbusError("No Transmit Complete Event", objHdw, ControlNum)
+            Exit Sub
         End If
         objRS232.CommTxDoneFlag = False
 
@@ -2021,9 +2023,9 @@ ErrExit:
 
         mabRcvBuff = objRS232.ReceiveData
 
-        ' Only two bytes are guaranteed here, but the preamble check reads index 2 and the address
-        ' check reads index 3.
-        If UBound(mabRcvBuff) < 1 Then
+        ' The length check comes before any indexing, so a short reply is counted as an error
+        ' instead of throwing.
+        If UBound(mabRcvBuff) + 1 < liRxBytes Then
             'Invalid number of bytes received
             ModbusError("Incomplete response.", objHdw, ControlNum)
             Exit Sub

@@ -124,12 +124,13 @@ Public Class clsB310Controller
                 End If
             Next i
 
-            For i = 0 To 7
+            For i = 0 To 11
                 If objHdwModule IsNot Nothing Then
                     objHdwModule(i).Dispose()
                     objHdwModule(i) = Nothing
                 End If
             Next i
+            If mCtrlMutex IsNot Nothing Then mCtrlMutex.Close()
             mCtrlMutex = Nothing
 
         Catch ex As Exception
@@ -520,6 +521,8 @@ Public Class clsB310Controller
     ' Returns / Sets the MODBUS address of the controller
     Public Property ModbusAddress() As Integer
         Get
+            ' Controllers numbered 4 and up have no Modbus slave and no address.
+            If objModSlave Is Nothing Then Return 0
             Return objModSlave.SlaveAddress()
         End Get
         Set(ByVal Value As Integer)
@@ -822,13 +825,15 @@ Public Class clsB310Controller
         Set(ByVal value As Integer)
             ' The interval is changed under the control mutex so a running pass ends with the
             ' value it started with. The new interval also changes the seconds counted per tick.
-            ' For example, 2000 ms adds 2.
-            mCtrlMutex.WaitOne()
+            ' For example, 2000 ms adds 2. Controllers numbered 4 and up have no mutex and no
+            ' timer. An inactive controller's timer stays stopped: SetActive(True) starts it
+            ' with this interval.
+            If mCtrlMutex IsNot Nothing Then mCtrlMutex.WaitOne()
             mControlInterval = value
-            If objControlTmr IsNot Nothing Then
+            If objControlTmr IsNot Nothing And mbActive Then
                 objControlTmr.Change(value, value)
             End If
-            mCtrlMutex.ReleaseMutex()
+            If mCtrlMutex IsNot Nothing Then mCtrlMutex.ReleaseMutex()
         End Set
     End Property
 

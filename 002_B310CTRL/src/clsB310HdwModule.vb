@@ -36,8 +36,8 @@ Public Class clsB310HdwModule
     ''' These two declarations copy raw bits between a Single and a byte buffer. Every call passes a
     ''' length of 4, the size of a Single, and the destination buffer must hold at least 4 bytes.
     ''' </summary>
-    Private Declare Sub CpySngToByte Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Byte, ByRef Source As Single, ByVal Length As Long)
-    Private Declare Sub CpyByteToSng Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Single, ByRef Source As Byte, ByVal Length As Long)
+    Private Declare Sub CpySngToByte Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Byte, ByRef Source As Single, ByVal Length As IntPtr)
+    Private Declare Sub CpyByteToSng Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Single, ByRef Source As Byte, ByVal Length As IntPtr)
 
     Private mbActive As Boolean
     Private mbHasInputs As Boolean
@@ -192,7 +192,7 @@ Public Class clsB310HdwModule
             Return miGoodCount
         End Get
         Set(ByVal Value As Integer)
-            miGoodCount = 0
+            miGoodCount = Value
         End Set
     End Property
 
@@ -758,6 +758,7 @@ Public Class clsB310HdwModule
         End If
 
         If mMutex IsNot Nothing Then
+            mMutex.Close()
             mMutex = Nothing
         End If
 
@@ -969,7 +970,7 @@ Public Class clsB310HdwModule
 
             If miModType = 3 Then
                 ' Save the FW revision of the GasMix module
-                mfFWRev = CSng(Mid(sInfo, 7, 3))
+                mfFWRev = Single.Parse(Mid(sInfo, 7, 3), Globalization.CultureInfo.InvariantCulture)
 
                 If mfFWRev > 1.5 Then
                     ' Add 4 outputs

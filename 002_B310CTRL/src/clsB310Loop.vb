@@ -1337,6 +1337,9 @@ Partial Public Class clsB310Loop
             End If
 
         Catch ex As Exception
+            If ActivityLog.Logger IsNot Nothing Then
+                ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, ex.ToString & " " & ex.StackTrace)
+            End If
         End Try
     End Sub
 
@@ -1639,7 +1642,8 @@ Partial Public Class clsB310Loop
         ' Release any unmanaged objects here
         mfYData = Nothing
         moController = Nothing
-        If mMutex IsNot Nothing Then mMutex = Nothing
+        If mMutex IsNot Nothing Then mMutex.Close()
+        mMutex = Nothing
     End Sub
 #End Region
 

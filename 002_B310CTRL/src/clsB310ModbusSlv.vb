@@ -9,8 +9,8 @@ Friend Class clsB310ModbusSlv
     Private LoCRC(255) As Byte
 
     ' Used for copying Floating points to integer registers
-    Private Declare Sub CpySngToInt Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Short, ByRef Source As Single, ByVal Length As Long)
-    Private Declare Sub CpyIntToSng Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Single, ByRef Source As UShort, ByVal Length As Long)
+    Private Declare Sub CpySngToInt Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Short, ByRef Source As Single, ByVal Length As IntPtr)
+    Private Declare Sub CpyIntToSng Lib "kernel32" Alias "RtlMoveMemory" (ByRef Destination As Single, ByRef Source As UShort, ByVal Length As IntPtr)
 
 #Region " Public Methods "
 
@@ -93,6 +93,8 @@ Friend Class clsB310ModbusSlv
                 CRCL = 6
             ElseIf Func = 16 Then
                 CRCL = 7 + Msg(6)
+            Else
+                CRCL = 6
             End If
 
             If Msg.Length < CRCL + 2 Then

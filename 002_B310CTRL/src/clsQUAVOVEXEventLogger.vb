@@ -106,6 +106,8 @@ Public Class clsQUAVOVEXEventLogger
                         ByVal Ev As String)
         'Overloaded Version that Deals with a Type and Target.
         Dim LogHD As String
+        Dim Rd As StreamReader = Nothing
+        Dim ES As StreamWriter = Nothing
 
 
         'Check the Type Against the FilterLevel
@@ -145,11 +147,10 @@ Public Class clsQUAVOVEXEventLogger
                     'If the log has grown too large, drop its first half
                     'To make space.
                     Dim FI As New FileInfo(msLogFile)
-                    Dim ES As StreamWriter
                     If Not FI.Exists Then
                         ES = FI.CreateText
                     ElseIf FI.Length > 5120000 Then
-                        Dim Rd As StreamReader = FI.OpenText()
+                        Rd = FI.OpenText()
                         Dim Ln As String
                         Ln = Rd.ReadToEnd()
                         ' Mid is 1-based, so a 10-character log keeps characters 5 to 10. The cut
@@ -177,6 +178,13 @@ Public Class clsQUAVOVEXEventLogger
                     mMutex.ReleaseMutex()
                 End If
             Catch ex As Exception
+                ' A failed read or write still lets go of the file (Close releases it even
+                ' when its last flush throws).
+                Try
+                    If Not Rd Is Nothing Then Rd.Close()
+                    If Not ES Is Nothing Then ES.Close()
+                Catch ex2 As Exception
+                End Try
                 'We Want to avoid the possible case of a mutex being 
                 'locked permanently.
                 Try

@@ -47,7 +47,7 @@ Public Class clsRS232
 
     Private Declare Function EscapeCommFunction Lib "kernel32.dll" _
           (ByVal hFile As Int32, _
-           ByVal ifunc As Long) As Boolean
+           ByVal ifunc As Int32) As Boolean
 
     Public Declare Function GetCommModemStatus Lib "kernel32.dll" _
             (ByVal hFile As Int32, _
@@ -452,7 +452,7 @@ Public Class clsRS232
     Private miTimeout As Int32 = 50
     Private miBaudRate As Int32 = 38400
     Private meParity As DataParity = DataParity.PARITY_NONE
-    Private meStopBit As DataStopBit = CType(0, DataStopBit)
+    Private meStopBit As DataStopBit = DataStopBit.STOPBIT_1
     Private miDataBit As Int32 = 8
     Private miBufferSize As Int32 = 256   ' 256 is min required size of the serial port buffer   
     Private mabtRxBuf As Byte()
@@ -548,6 +548,16 @@ Public Class clsRS232
         Try
             ' Each release is guarded by its marker, and the marker is reset afterwards, so Close
             ' can run on a never-opened or already-closed instance; Open relies on this.
+            ' close the port
+            If mHandleCom <> INVALID_HANDLE_VALUE Then
+                ' Purging with the abort flags ends any pending overlapped read or write and
+                ' empties both queues before the handle is closed, and before the events,
+                ' OVERLAPPED blocks and buffers that I/O uses are freed below.
+                PurgeComm(mHandleCom, PURGE_RXABORT Or PURGE_RXCLEAR Or PURGE_TXABORT Or PURGE_TXCLEAR)
+                CloseHandle(mHandleCom)
+                mHandleCom = INVALID_HANDLE_VALUE
+            End If
+
             If muOverlappedW.hEvent <> 0 Then
                 CloseHandle(muOverlappedW.hEvent)
                 Marshal.FreeHGlobal(pOvlWr)
@@ -568,16 +578,6 @@ Public Class clsRS232
             If pXmtBuff.ToInt32 <> 0 Then
                 Marshal.FreeHGlobal(pXmtBuff)
                 pXmtBuff = New IntPtr(0)
-            End If
-
-            ' close the port
-
-            If mHandleCom <> INVALID_HANDLE_VALUE Then
-                ' Purging with the abort flags ends any pending overlapped read or write and
-                ' empties both queues before the handle is closed.
-                PurgeComm(mHandleCom, PURGE_RXABORT Or PURGE_RXCLEAR Or PURGE_TXABORT Or PURGE_TXCLEAR)
-                CloseHandle(mHandleCom)
-                mHandleCom = INVALID_HANDLE_VALUE
             End If
 
         Catch ex As Exception
@@ -661,7 +661,10 @@ Public Class clsRS232
 
 
                         If rc = 0 Then
-
+                            ' SetCommState refused the settings: the port is not left open on
+                            ' the old ones.
+                            Close()
+                            Throw New CIOChannelException("Unable to set the configuration of COM" & miPort.ToString)
                         End If
 
                         'Set the UART buffer size
@@ -1007,6 +1010,7 @@ Public Class clsRS232
                 If (writeError <> ERROR_IO_PENDING) Then    'Changed from a check for zero to check for IO Pending
                     'WriteFile failed, Mark Flag
                     mbCommError = True
+                    result = True
 
                 Else 'Async Write is pending
                     'write is pending
@@ -1082,10 +1086,11 @@ Public Class clsRS232
         Try
             moThreadRx = Nothing
 
-            ' A Bytes2Read of 0 is replaced by BufferSize and keeps that value for later reads;
-            ' with the default 256 each read asks for up to 256 bytes.
-            If miBytes2Read = 0 Then
-                miBytes2Read = miBufferSize
+            ' A Bytes2Read of 0 reads up to BufferSize, the size of the receive buffer of this
+            ' open; with the default 256 the read asks for up to 256 bytes.
+            Dim liBytes2Read As Int32 = miBytes2Read
+            If liBytes2Read = 0 Then
+                liBytes2Read = miBufferSize
             End If
 
             If mHandleCom = INVALID_HANDLE_VALUE Then
@@ -1093,7 +1098,7 @@ Public Class clsRS232
             End If
 
             Try
-                Call OverlappedRead(miBytes2Read)
+                Call OverlappedRead(liBytes2Read)
 
             Catch ex As Exception
                 Throw New ApplicationException("Read Error: " + ex.Message, ex)

@@ -193,7 +193,7 @@ Public Class clsSCADAPort
         Try
             Dim i, m As Int32
             m = Msg(0)
-            For i = 0 To 2
+            For i = 0 To 3
                 If mModBusAddresses(i) = m Then
                     If Not mControllers(i) Is Nothing Then
                         Return mControllers(i).ProcessModMsg(Msg)

@@ -7,8 +7,8 @@
  * B310_COM_TCP_BASE + n (environment, default 47000); whoever plays the far end of the line
  * listens there first. Nothing listening: CreateFile fails with ERROR_FILE_NOT_FOUND.
  * Signatures follow the VB Declares: handles are Int32, OVERLAPPED is five Int32 (20 bytes),
- * DCB is 28 bytes packed, COMMTIMEOUTS five Int32, RtlMoveMemory's and EscapeCommFunction's
- * Long is 64-bit.
+ * DCB is 28 bytes packed, COMMTIMEOUTS five Int32, RtlMoveMemory's length is pointer-sized
+ * (IntPtr) and EscapeCommFunction's function an Int32.
  * An overlapped read that cannot finish at once is left pending (ERROR_IO_PENDING) and is
  * carried on, within the COMMTIMEOUTS the code set, by whoever waits on its event
  * (WaitForSingleObject) or asks GetOverlappedResult with bWait; it then signals the event and
@@ -282,7 +282,7 @@ int32_t ClearCommError(int32_t h, int32_t errs, int32_t stat) {
 }
 
 /* SETRTS 3, CLEARRTS 4, SETDTR 5, CLEARDTR 6, RESETDEV 7, SETBREAK 8, CLEARBREAK 9 */
-int32_t EscapeCommFunction(int32_t h, int64_t func) {
+int32_t EscapeCommFunction(int32_t h, int32_t func) {
     if (func < 3 || func > 9) return fail(ERROR_INVALID_PARAMETER, 0);
     pthread_mutex_lock(&mu);
     H *p = get(h, H_PORT);
@@ -405,7 +405,7 @@ int32_t QueryPerformanceCounter(int64_t *c) {
     return 1;
 }
 
-void RtlMoveMemory(void *dst, const void *src, int64_t len) { memmove(dst, src, (size_t)len); }
+void RtlMoveMemory(void *dst, const void *src, size_t len) { memmove(dst, src, len); }
 
 /* Ends the process at once with the code, no further managed cleanup (as on Windows). */
 void ExitProcess(uint32_t code) {

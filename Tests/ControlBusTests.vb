@@ -1,7 +1,7 @@
 Imports B310CTRL
 
 ''' <summary>
-''' The jobs of clsB310ControlBus on the hardware-module stand-in (issue 4).
+''' The jobs of clsB310ControlBus on the hardware-module stand-in.
 ''' </summary>
 Public Class ControlBusTests
 

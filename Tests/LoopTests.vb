@@ -1,7 +1,7 @@
 Imports B310CTRL
 
 ''' <summary>
-''' clsB310Loop's channel assignment and control pass (issue 3), through the controller's control
+''' clsB310Loop's channel assignment and control pass, through the controller's control
 ''' timer on the hardware-module stand-in.
 ''' </summary>
 Public Class LoopTests

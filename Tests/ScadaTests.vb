@@ -5,7 +5,7 @@ Imports System.Configuration
 Imports B310CTRL
 
 ''' <summary>
-''' Issue 5: the SCADA link (Modbus RTU slave) over socket and serial, and the writes it keeps in
+''' The SCADA link (Modbus RTU slave) over socket and serial, and the writes it keeps in
 ''' the unit's board.ini / calibration.ini (SettingsFolder of Tests.dll.config).
 ''' </summary>
 Public Class ScadaTests

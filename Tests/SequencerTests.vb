@@ -3,7 +3,7 @@ Imports B310CTRL
 Imports SequenceController
 
 ''' <summary>
-''' Issue 6: sequence files (WriteSeqConfig / ReadSeqConfig) and sequences run on a controller.
+''' Sequence files (WriteSeqConfig / ReadSeqConfig) and sequences run on a controller.
 ''' </summary>
 Public Class SequencerTests
 

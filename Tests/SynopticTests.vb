@@ -4,7 +4,7 @@ Imports System.Reflection
 Imports DORVONIA
 
 ''' <summary>
-''' Issue 7: DORVONIA's synoptic screen on unit 0 as the program's start sets it up
+''' DORVONIA's synoptic screen on unit 0 as the program's start sets it up
 ''' (QUAVOVEXController.SetupUnit from the unit's settings, on a bus to the hardware stand-in).
 ''' </summary>
 Public Class SynopticTests

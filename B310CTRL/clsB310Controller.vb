@@ -203,7 +203,7 @@ Public Class clsB310Controller
                 For i = 0 To 31
                     ' Every loop output is forced to 0 so nothing is left driving after
                     ' deactivation.
-                    objLoop(i).OverideCV(0.0#)
+                    objLoop(i).OverrideCV(0.0#)
                 Next i
             End If
         Catch ex As Exception
@@ -610,14 +610,14 @@ Public Class clsB310Controller
     End Property
 
     Public Function GetNumTMFCs() As Integer
-        Dim Module0 As clsB310HdwModule
+        Dim oModule As clsB310HdwModule
         Dim i As Integer
         GetNumTMFCs = 0
         ' Modules 8 to 11 are counted. Only slots that are present and active add to the result.
         For i = 8 To 11
-            Module0 = objHdwModule(i)
-            If Not Module0 Is Nothing Then
-                If Module0.Active Then
+            oModule = objHdwModule(i)
+            If Not oModule Is Nothing Then
+                If oModule.Active Then
                     GetNumTMFCs = GetNumTMFCs + 1
                 End If
             End If

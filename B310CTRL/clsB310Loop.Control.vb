@@ -106,7 +106,7 @@ Partial Public Class clsB310Loop
     ''' <summary>
     ''' Reads the raw count of the assigned input and scales it: (raw - InputOffset) * CalSpanGain
     ''' + ZeroStandard, analog loops also times OnModeScale, as SetSpan computes the gain. Without a
-    ''' module input mfCurrVal keeps what OverideCV wrote. The filter follows a step larger than
+    ''' module input mfCurrVal keeps what OverrideCV wrote. The filter follows a step larger than
     ''' FilterBand at once and moves FilterGain of a smaller one.
     ''' </summary>
     Private Sub ScaleInput()
@@ -220,16 +220,16 @@ Partial Public Class clsB310Loop
             If meLpType = LpType.LT_GAS Then
                 iDuty = CInt(mfTransOutA * moController.GasMixPeriod * 0.01)
                 Select Case miOutADev
-                    Case 0
+                    Case CarbonDioxide
                         moController.SetCO2Duty(iDuty)
                         moController.SetCO2Out(mfTransOutA)
-                    Case 1
+                    Case Nitrogen
                         moController.SetN2Duty(iDuty)
                         moController.SetN2Out(mfTransOutA)
-                    Case 2
+                    Case Oxygen
                         moController.SetO2Duty(iDuty)
                         moController.SetO2Out(mfTransOutA)
-                    Case 3
+                    Case Air
                         moController.SetAirDuty(iDuty)
                         moController.SetAirOut(mfTransOutA)
                 End Select

@@ -358,7 +358,7 @@ Partial Public Class clsB310Loop
     End Property
 
     ''' <summary>
-    ''' Returns the filtered value mfFilterValue, not the mfCurrVal that OverideCV writes.
+    ''' Returns the filtered value mfFilterValue, not the mfCurrVal that OverrideCV writes.
     ''' </summary>
     Public ReadOnly Property CurrValue() As Single
         Get
@@ -1202,7 +1202,7 @@ Partial Public Class clsB310Loop
                     ' Non-linear mode raises the fraction to the power mfCascLinearity. Below 1 it
                     ' lifts low outputs; above 1 it lowers them. With the default 0.5, a fraction
                     ' of 0.25 gives 0.5, halfway between the cascade limits.
-                    mfSetPt = mfCascLoLim + (mfCascHiLim - mfCascLoLim) * CDbl(fOut ^ mfCascLinearity)
+                    mfSetPt = mfCascLoLim + (mfCascHiLim - mfCascLoLim) * (fOut ^ mfCascLinearity)
             End If
         End If
 
@@ -1256,13 +1256,13 @@ Partial Public Class clsB310Loop
                 iVal = GetMixLoopGas(iLoop)
                 If iVal >= 0 And moController.Loops(iLoop).ControlMode = ContMode.CM_MIX Then
                     Select Case (iVal)
-                        Case 0
+                        Case CarbonDioxide
                             bCO2 = True
-                        Case 1
+                        Case Nitrogen
                             bN2 = True
-                        Case 2
+                        Case Oxygen
                             bO2 = True
-                        Case 3
+                        Case Air
                             bAir = True
                     End Select
                 End If
@@ -1557,55 +1557,55 @@ Partial Public Class clsB310Loop
         End If
         If GasMixMode = 5 And iNumTMFCs > 1 Then
             If iInpDev = 4 Then
-                Return 3 'air
+                Return Air
             ElseIf iInpDev = 5 Then
-                Return 2 'oxygen
+                Return Oxygen
             ElseIf iInpDev = 6 Then
-                Return 1 'nitrogen
+                Return Nitrogen
             ElseIf iInpDev = 7 Then
-                Return 0 'carbon dioxide
+                Return CarbonDioxide
             Else : Return -1
             End If
         ElseIf GasMixMode = 3 And (iNumTMFCs = 2) Then
             If iInpDev = 4 Then
-                Return 1 'nitrogen
+                Return Nitrogen
             ElseIf iInpDev = 5 Then
-                Return 2 'oxygen
+                Return Oxygen
             Else : Return -1
             End If
         ElseIf GasMixMode = 3 And iNumTMFCs > 2 Then
             If iInpDev = 5 Then
-                Return 2 'oxygen
+                Return Oxygen
             ElseIf iInpDev = 6 Then
-                Return 1 'nitrogen
+                Return Nitrogen
             Else : Return -1
             End If
         ElseIf GasMixMode = 4 And iNumTMFCs > 1 Then
             If iInpDev = 4 Then
-                Return 3 'air
+                Return Air
             ElseIf iInpDev = 5 Then
-                Return 2 'oxygen
+                Return Oxygen
             ElseIf iInpDev = 6 Then
-                Return 1 'nitrogen
+                Return Nitrogen
             Else : Return -1
             End If
         ElseIf GasMixMode = 1 Then
             If iNumTMFCs = 3 Then
                 If iInpDev = 4 Then
-                    Return 3 'air
+                    Return Air
                 ElseIf iInpDev = 5 Then
-                    Return 2 'oxygen
+                    Return Oxygen
                 ElseIf iInpDev = 6 Then
-                    Return 0 'carbon dioxide
+                    Return CarbonDioxide
                 Else : Return -1
                 End If
             ElseIf iNumTMFCs = 4 Then
                 If iInpDev = 4 Then
-                    Return 3 'air
+                    Return Air
                 ElseIf iInpDev = 5 Then
-                    Return 2 'oxygen
+                    Return Oxygen
                 ElseIf iInpDev = 7 Then
-                    Return 0  'carbon dioxide
+                    Return CarbonDioxide
                 Else : Return -1
                 End If
             End If
@@ -1617,7 +1617,7 @@ Partial Public Class clsB310Loop
     ''' <summary>
     ''' Writes mfCurrVal without taking the mutex. SSPH zero calibration reads this field.
     ''' </summary>
-    Friend Sub OverideCV(ByVal Value As Single)
+    Friend Sub OverrideCV(ByVal Value As Single)
         mfCurrVal = Value
     End Sub
 

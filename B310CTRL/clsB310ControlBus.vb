@@ -407,10 +407,10 @@ Partial Public Class clsB310ControlBus
             End If
 
             ' Wait for any in progress comm threads to terminate.
-            Dim liStart As DateTime = Now
+            Dim dtStart As DateTime = Now
             ' Waits at most about 3 seconds for a running tick to finish. After that the port is
             ' closed even if the tick is still running.
-            While mbInTimer And (DateDiff(DateInterval.Second, liStart, Date.Now) < 3)
+            While mbInTimer And (DateDiff(DateInterval.Second, dtStart, Date.Now) < 3)
                 ' Wait here for Timer thread to complete before disposing of com port.
             End While
 
@@ -462,7 +462,7 @@ Partial Public Class clsB310ControlBus
 
             ' Unit must be 0 to 255, or the conversion to Byte throws and the method returns False
             ' through ErrExit.
-            Dim bDevID As Byte = CInt(Unit)
+            Dim bDevID As Byte = Unit
 
             ' Allocate buffer for sent message.
             Dim abMessage As Byte()
@@ -482,7 +482,7 @@ Partial Public Class clsB310ControlBus
             ' Byte 0 is the unit, byte 1 the command, byte 2 the block number and byte 3 the data
             ' length.
             abMessage(1) = &H11 'Write command.
-            abMessage(2) = CInt(Block)
+            abMessage(2) = Block
             ' Block must also fit in a Byte.
             abMessage(3) = &H40 '64 bytes of data to write.
 
@@ -652,7 +652,7 @@ ErrExit:
             Dim abCRC16(1) As Byte
             ' Send a write request.
 
-            Dim bDevID As Byte = CInt(Unit)
+            Dim bDevID As Byte = Unit
 
             ' Allocate buffer for sent message.
             Dim abMessage As Byte()
@@ -670,7 +670,7 @@ ErrExit:
             abMessage(0) = bDevID
             ' &H10 is the read command. The reply must echo it in byte 1.
             abMessage(1) = &H10
-            abMessage(2) = CInt(Block)
+            abMessage(2) = Block
             ' CRC over unit, command and block (3 bytes), stored at indices 3 and 4.
             Call CalcCRC16(abMessage, 3, abCRC16)
             abMessage(3) = abCRC16(0)
@@ -824,8 +824,8 @@ ErrExit:
             mNotifyIcon.Visible = True
             ' Create a context menu with the item to terminate.
             mMenuItems(0) = New System.Windows.Forms.MenuItem("Remove BF310CTRL DLL", New EventHandler(AddressOf EndBF310CTRL))
-            Dim mMenuContext As New System.Windows.Forms.ContextMenu(mMenuItems)
-            mNotifyIcon.ContextMenu = mMenuContext
+            Dim loMenuContext As New System.Windows.Forms.ContextMenu(mMenuItems)
+            mNotifyIcon.ContextMenu = loMenuContext
             If Not ActivityLog.Logger Is Nothing Then
                 ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.INFO, clsQUAVOVEXEventLogger.LogTargets.FILE, "Leaving clsControlBus - InitNotifyIcon")
             End If
@@ -1520,13 +1520,13 @@ ErrExit:
         ' numbers are 0 for info, 1 for inputs, 2 for outputs and &H20 to change the unit number.
         ' Success updates the counters and marks the module active. Any failure goes through
         ' ModbusError, and the method returns without throwing.
-        Dim abIDAddr As Byte
+        Dim bIDAddr As Byte
         Dim abCRC16() As Byte
         Dim bOutputs As Byte
         Dim abMessage As Byte()
 
-        ' The device address is ModID + ControlNum. If the sum exceeds 255, CByte throws and the
-        ' catch only logs it, so nothing is sent.
+        ' The device address is ModID + ControlNum. If the sum exceeds 255, the addition throws and
+        ' the catch only logs it, so nothing is sent.
         Try
 
             ' Initialize buffers
@@ -1538,7 +1538,7 @@ ErrExit:
             End If
 
             ' Reset Initial outgoing message array.
-            abIDAddr = CByte(objHdw.ModID + CByte(ControlNum))
+            bIDAddr = objHdw.ModID + CByte(ControlNum)
 
             ' We get here, the device is good.
             If FunctionNum = 0 Or FunctionNum = 1 Or FunctionNum = &H20 Then
@@ -1548,7 +1548,7 @@ ErrExit:
                 Else
                     ReDim abMessage(3)
                 End If
-                abMessage(0) = abIDAddr
+                abMessage(0) = bIDAddr
                 If FunctionNum = &H20 Then
                     ' Function &H20 carries the new unit number in the function code itself.
                     FunctionNum += miNewNum
@@ -1580,7 +1580,7 @@ ErrExit:
                     ReDim abMessage(bOutputs + 4)
                 End If
 
-                abMessage(0) = abIDAddr
+                abMessage(0) = bIDAddr
                 abMessage(1) = &H2
                 abMessage(2) = bOutputs
                 ' Copy module data into message.
@@ -1700,7 +1700,7 @@ ErrExit:
             End If
 
             ' Check response for bad device
-            If mabRcvBuff(0) <> abIDAddr Then
+            If mabRcvBuff(0) <> bIDAddr Then
                 ' Error response to MSG.  Could be dev not booted, wrong dev id, etc.
                 ModbusError("Wrong device ID responded.", objHdw, ControlNum)
                 Exit Sub
@@ -1843,7 +1843,7 @@ ErrExit:
         Dim liRxBytes As Integer = 0
         Dim bCmd As Byte
         Dim abOutput() As Byte
-        Dim liCtrlNum As Integer
+        Dim liNewAddr As Integer
         Dim liAddr As Integer
 
         ' Build buffer with proper command.
@@ -1913,13 +1913,13 @@ ErrExit:
                 Exit Sub
             End If
 
-            ' Set new address to miNewAddr
+            ' Set new address to liNewAddr
             If miNewNum >= 0 And miNewNum < 3 Then
                 ' The new address is derived from miNewNum with the same rule. For example,
                 ' Address 10 with miNewNum 1 gives 10 - 8 + 8 = 10.
-                liCtrlNum = Address - 8 + (miNewNum + 1) * 4
+                liNewAddr = Address - 8 + (miNewNum + 1) * 4
             ElseIf miNewNum = 8 Then
-                liCtrlNum = Address - 8
+                liNewAddr = Address - 8
             Else
                 Exit Sub
             End If
@@ -1932,9 +1932,9 @@ ErrExit:
             abOutput(3) = CByte(liAddr + &H80)
             abOutput(4) = bCmd
             abOutput(5) = &H1
-            ' liCtrlNum must be 0 to 255 for CByte. A negative result, such as Address below 8 on
+            ' liNewAddr must be 0 to 255 for CByte. A negative result, such as Address below 8 on
             ' slot 8, throws.
-            abOutput(6) = CByte(liCtrlNum)
+            abOutput(6) = CByte(liNewAddr)
             abOutput(7) = abOutput(2) Xor abOutput(3) Xor abOutput(4) Xor abOutput(5) Xor abOutput(6)
 
             liRxBytes = 10

@@ -914,7 +914,7 @@ Public Class clsB310HdwModule
     End Sub
 
     Friend Sub SetInputs(ByVal bArray() As Byte)
-        Dim iDec As Integer
+        Dim iUnitType As Integer
 
         Try
 
@@ -929,8 +929,8 @@ Public Class clsB310HdwModule
                 ' On the Digital I/O module, the low bytes of digital inputs 0 and 1 are combined
                 ' into a unit type as byte0 + 2 * byte2. For example, 1 and 1 give 3. The
                 ' controller is called while this object's lock is held.
-                iDec = CInt(mabInput(0)) + (2 * CInt(mabInput(2)))
-                moController.SetUnitType(iDec)
+                iUnitType = CInt(mabInput(0)) + (2 * CInt(mabInput(2)))
+                moController.SetUnitType(iUnitType)
             End If
 
             mMutex.ReleaseMutex()

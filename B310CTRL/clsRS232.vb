@@ -524,7 +524,7 @@ Public Class clsRS232
     '''**************************************************************************
     '**************************************************************************
     Public Sub ClearInputBuffer()
-        Dim ki As Long
+        Dim rc As Long
         Try
             If Not mHandleCom = INVALID_HANDLE_VALUE Then
                 ' Only the receive queue is cleared and pending transmit data stays.
@@ -532,7 +532,7 @@ Public Class clsRS232
                 ' both pointers asks for no error or status back.
                 PurgeComm(mHandleCom, PURGE_RXCLEAR)
                 mabtRxBuf = Nothing
-                ki = ClearCommError(mHandleCom, 0, 0)
+                rc = ClearCommError(mHandleCom, 0, 0)
             End If
         Catch ex As Exception
             If ActivityLog.Logger IsNot Nothing Then
@@ -1116,7 +1116,7 @@ Public Class clsRS232
     Public Sub WriteUARTBuffer(ByVal WaitTime As Int32)
 
         Dim bytesWritten As Int32
-        Dim lngRetVal As Int32
+        Dim bytesToWrite As Int32
         Dim lngRet As Long
         Dim cntr As Int32
 
@@ -1146,15 +1146,15 @@ Public Class clsRS232
             bytesWritten = 0
 
             If Not pXmtBuff.ToInt64 = 0 Then
-                If Not CType(mabtTmpTxBuf, Array) Is Nothing Then
+                If Not mabtTmpTxBuf Is Nothing Then
                     For cntr = 0 To UBound(mabtTmpTxBuf)
                         Marshal.WriteByte(pXmtBuff, cntr, mabtTmpTxBuf(cntr))
                     Next
-                    lngRetVal = UBound(mabtTmpTxBuf) + 1
+                    bytesToWrite = UBound(mabtTmpTxBuf) + 1
                     ' The overlapped write is started but not waited on; the Sleep below is the
                     ' only wait, so WaitTime must cover the transfer. At 9600 baud with 8N1 (10
                     ' bits per byte), 20 bytes take about 21 ms.
-                    lngRet = WriteFile(mHandleCom, pXmtBuff, lngRetVal, bytesWritten, pOvlWr)
+                    lngRet = WriteFile(mHandleCom, pXmtBuff, bytesToWrite, bytesWritten, pOvlWr)
                 Else
                     If ActivityLog.Logger IsNot Nothing Then
                         ActivityLog.Logger.LogEvent(clsQUAVOVEXEventLogger.LogType.ERR, clsQUAVOVEXEventLogger.LogTargets.FILE, "OverlappedWrite: Buffer is empty")

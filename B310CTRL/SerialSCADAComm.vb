@@ -175,7 +175,7 @@ Class SerialSCADAComm
                 ModbusThrd = Nothing
                 StopThrd = False
                 If msMode = "Modbus" Then
-                    ModbusThrd = New Thread(AddressOf ModbusThread2)
+                    ModbusThrd = New Thread(AddressOf ModbusThread)
                     If mThreadPriority = "Highest" Then
                         ModbusThrd.Priority = Threading.ThreadPriority.Highest
                     Else
@@ -196,11 +196,11 @@ Class SerialSCADAComm
         End Try
     End Sub
 
-    Public Function ByteArryToString(ByVal bArry() As Byte) As String
+    Public Function ByteArrayToString(ByVal bArray() As Byte) As String
         Dim sTmpString As String = ""
         Dim T As Integer
-        For T = 0 To UBound(bArry)
-            sTmpString &= Chr(bArry(T))
+        For T = 0 To UBound(bArray)
+            sTmpString &= Chr(bArray(T))
         Next
         Return sTmpString
     End Function
@@ -238,14 +238,14 @@ Class SerialSCADAComm
         End Try
     End Sub
 
-    Private Sub ModbusThread2()
-        Dim WAIT As Integer
+    Private Sub ModbusThread()
+        Dim i As Integer
         Dim abWork(0 To 140) As Byte
         objRS232.Timeout = 3000
         objRS232.ClearInputBuffer()
-        For WAIT = 0 To 139
-            abWork(WAIT) = 0
-        Next WAIT
+        For i = 0 To 139
+            abWork(i) = 0
+        Next i
         Dim IDX As Integer = 0
 
         If Not (ActivityLog.Logger Is Nothing) Then
@@ -273,17 +273,17 @@ Class SerialSCADAComm
                 objRS232.ReadUARTBuffer()
                 abRcvBuff = objRS232.ReceiveData
                 If Not (abRcvBuff Is Nothing) Then
-                    For WAIT = 0 To UBound(abRcvBuff)
-                        abWork(IDX) = abRcvBuff(WAIT)
+                    For i = 0 To UBound(abRcvBuff)
+                        abWork(IDX) = abRcvBuff(i)
                         IDX += 1
                         If IDX > 139 Then Throw New ApplicationException("Buffer Overrun")
-                    Next WAIT
+                    Next i
 
                     If ((abWork(0) = 85) Or (abWork(0) = 117)) And ((abWork(1) = 78) Or (abWork(1) = 110)) Then
                         moPortObj.UnLockAllControllers()
-                        For WAIT = 0 To 139
-                            abWork(WAIT) = 0
-                        Next WAIT
+                        For i = 0 To 139
+                            abWork(i) = 0
+                        Next i
                         IDX = 0
                     End If
 
@@ -320,9 +320,9 @@ Class SerialSCADAComm
                             objRS232.Dtr = False
 
                         End If ' transmit if statement end
-                        For WAIT = 0 To 139
-                            abWork(WAIT) = 0
-                        Next WAIT
+                        For i = 0 To 139
+                            abWork(i) = 0
+                        Next i
                         IDX = 0
                     End If
                     If ErrTrig Then Throw New ApplicationException("Triggered Error")
@@ -352,9 +352,9 @@ Class SerialSCADAComm
                 End If
                 If Not ErrTrig Then
                     Thread.Sleep(500)
-                    For WAIT = 0 To 139
-                        abWork(WAIT) = 0
-                    Next WAIT
+                    For i = 0 To 139
+                        abWork(i) = 0
+                    Next i
                     IDX = 0
                 End If
             End Try

@@ -45,7 +45,6 @@ Class TCPSCADAComm
 
 
     Public Sub New(ByVal iTCPPort As Integer, ByVal sSCADAMode As String, ByVal oPort As clsSCADAPort)
-        Dim ipQUAVOVEXPort As IPEndPoint
         Try
             msMode = sSCADAMode
             moPortObj = oPort
@@ -108,7 +107,6 @@ Class TCPSCADAComm
         Dim iDataLength As Integer
         Dim abReceivedData() As Byte
         Dim abReturnData() As Byte
-        Dim NwStrm As NetworkStream
         Dim iTimer As Integer = 0
         Try
             objListener.Start() ' command the listener to start accepting calls from the clients
@@ -167,7 +165,6 @@ Class TCPSCADAComm
                         blConnected = False
                     End Try
                 Loop
-                NwStrm = Nothing
                 sckObj.Close()
                 blConnected = False
             Catch ex As Exception

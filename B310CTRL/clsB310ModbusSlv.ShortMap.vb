@@ -76,8 +76,8 @@ Friend Class clsB310ModbusSlv
 
         Dim bResult() As Byte = Nothing
         Dim bCRC(1) As Byte, CRCL As Integer
-        Dim AddrOffset, Func, RegAddr, RegData As Integer
-        Dim I, J As Integer
+        Dim Func, RegAddr, RegData As Integer
+        Dim I As Integer
         Dim RegVal As UInt16
 
         Try
@@ -211,8 +211,8 @@ Friend Class clsB310ModbusSlv
 
         Try
             Dim Val() As Short = New Short(1) {}
-            Dim SngVal, SngVal2 As Single
-            Dim InsPt, Ind, Status, Temp As Integer
+            Dim SngVal As Single
+            Dim InsPt, Ind, Status As Integer
             Dim StrVal, Str1 As String
 
             If Addr < 64 Then
@@ -351,7 +351,7 @@ Friend Class clsB310ModbusSlv
                 InsPt = ((Addr - &H4F4) Mod 8) + 1
                 Dim CMode As clsB310Loop.ContMode = moController.Loops(Status).ControlMode
                 Dim LpType As Integer = moController.Loops(Status).LoopType
-                Dim DevType As Integer = moController.Loops(Status).OutputADevice
+                Dim OutputDevice As Integer = moController.Loops(Status).OutputADevice
 
                 If moController.Loops(Status).SupvShutDown Then
                     StrVal = "ShutDn"
@@ -378,25 +378,25 @@ Friend Class clsB310ModbusSlv
                 ElseIf CMode = clsB310Loop.ContMode.CM_MIX Then
                     StrVal = "Mix"
                 ElseIf CMode = clsB310Loop.ContMode.CM_COA Then
-                    If LpType = 5 And DevType = 1 Then
+                    If LpType = clsB310Loop.LpType.LT_GAS And OutputDevice = 1 Then
                         StrVal = "Off"
                     Else
                         StrVal = "3Gas"
                     End If
                 ElseIf CMode = clsB310Loop.ContMode.CM_NH3OA Then
-                    If LpType = 5 And DevType = 1 Then
+                    If LpType = clsB310Loop.LpType.LT_GAS And OutputDevice = 1 Then
                         StrVal = "Off"
                     Else
                         StrVal = "3Gas"
                     End If
                 ElseIf CMode = clsB310Loop.ContMode.CM_NOA Then
-                    If LpType = 5 And DevType = 0 Then
+                    If LpType = clsB310Loop.LpType.LT_GAS And OutputDevice = 0 Then
                         StrVal = "Off"
                     Else
                         StrVal = "3Gas"
                     End If
                 ElseIf CMode = clsB310Loop.ContMode.CM_O2N2 Then
-                    If LpType = 5 And (DevType = 0 Or DevType = 3) Then
+                    If LpType = clsB310Loop.LpType.LT_GAS And (OutputDevice = 0 Or OutputDevice = 3) Then
                         StrVal = "Off"
                     Else
                         StrVal = "2Gas"

@@ -33,7 +33,7 @@ Friend Class clsB310ModbusSlv
 
         For B = 0 To Len - 1
             bIndex = bHi Xor bArray(B)
-            bHi = CByte(bLo Xor HiCRC(bIndex))
+            bHi = bLo Xor HiCRC(bIndex)
             bLo = LoCRC(bIndex)
         Next
         ReDim bResult(1)
@@ -581,7 +581,6 @@ Friend Class clsB310ModbusSlv
         ReDim bCRC(1)
         Try
             Dim Addr As Integer
-            Dim Cmd As Integer
             Dim Num As Integer
             Dim Data As Integer
             Dim Func As Integer
@@ -673,7 +672,6 @@ Friend Class clsB310ModbusSlv
 
             Dim B As Integer
             Dim J As Integer
-            Dim int1y(1) As Short
             Dim byt4x(3) As Byte
             Dim retstring As String
             Dim LpIdx As Integer, L As Integer
@@ -793,14 +791,14 @@ Friend Class clsB310ModbusSlv
                 'Rrad Control Mode from Loops To thru 31 in 8 reg per loop
 
                 Dim theMode As clsB310Loop.ContMode
-                Dim DevType As Integer
+                Dim iLoopType As Integer
                 Dim OutputDevice As Integer
 
                 LpIdx = (Addr - 1268) \ 8
                 B = ((Addr - 1268) Mod 8) + 1
 
                 theMode = moController.Loops(LpIdx).ControlMode
-                DevType = moController.Loops(LpIdx).LoopType
+                iLoopType = moController.Loops(LpIdx).LoopType
                 OutputDevice = moController.Loops(LpIdx).OutputADevice
 
                 If moController.Loops(LpIdx).SupvShutDown <> 0 Then
@@ -828,25 +826,25 @@ Friend Class clsB310ModbusSlv
                 ElseIf theMode = ContMode.CM_MIX Then
                     retstring = "Mix"
                 ElseIf theMode = ContMode.CM_COA Then
-                    If (DevType = 5) And (OutputDevice = 1) Then
+                    If (iLoopType = LpType.LT_GAS) And (OutputDevice = 1) Then
                         retstring = "Off"
                     Else
                         retstring = "3Gas"
                     End If
                 ElseIf theMode = ContMode.CM_NH3OA Then
-                    If (DevType = 5) And (OutputDevice = 1) Then
+                    If (iLoopType = LpType.LT_GAS) And (OutputDevice = 1) Then
                         retstring = "Off"
                     Else
                         retstring = "3Gas"
                     End If
                 ElseIf theMode = ContMode.CM_NOA Then
-                    If (DevType = 5) And (OutputDevice = 0) Then
+                    If (iLoopType = LpType.LT_GAS) And (OutputDevice = 0) Then
                         retstring = "Off"
                     Else
                         retstring = "3Gas"
                     End If
                 ElseIf theMode = ContMode.CM_O2N2 Then
-                    If (DevType = 5) And ((OutputDevice = 0) Or (OutputDevice = 3)) Then
+                    If (iLoopType = LpType.LT_GAS) And ((OutputDevice = 0) Or (OutputDevice = 3)) Then
                         retstring = "Off"
                     Else
                         retstring = "2Gas"
@@ -1156,7 +1154,7 @@ Friend Class clsB310ModbusSlv
 
             If Addr = 640 Then
                 'Write the OIT Lock/Unlocked State
-                If CInt(Data.ToString) = 0 Then
+                If Data = 0 Then
                     moController.OITLocked = False
                 Else
                     moController.OITLocked = True
@@ -1182,7 +1180,7 @@ Friend Class clsB310ModbusSlv
             ElseIf Addr >= 708 And Addr < 740 Then
                 'Write ShutDownfor Loops To thru 31
                 B = (Addr - 708)
-                moController.Loops(B).SupvShutDown = CInt(Data.ToString)
+                moController.Loops(B).SupvShutDown = Data
             ElseIf Addr >= 1536 And Addr < 2560 Then
                 B = (Addr - 1536) \ 32
                 J = (Addr - 1536) Mod 32
@@ -1213,9 +1211,9 @@ Friend Class clsB310ModbusSlv
                             Call ScadaPort.SaveDBValue(moController, B, "ControlMode", Data, True)
                         ElseIf moController.Loops(B).LoopType = clsB310Loop.LpType.LT_FS_PUMP Or moController.Loops(B).LoopType = clsB310Loop.LpType.LT_VSPUMP Then
                             Select Case Data
-                                Case 0
+                                Case clsB310Loop.ContMode.CM_OFF
                                     moController.Loops(B).ControlMode = clsB310Loop.ContMode.CM_OFF
-                                Case 2
+                                Case clsB310Loop.ContMode.CM_MANUAL
                                     'Depending on Pump Assign, set the mode
                                     Select Case moController.Loops(B).PumpAssign
                                         Case 0, 1, 2
@@ -1225,12 +1223,12 @@ Friend Class clsB310ModbusSlv
                                         Case 7
                                             moController.Loops(B).ControlMode = clsB310Loop.ContMode.CM_VOLHRV
                                     End Select
-                                Case 19
+                                Case clsB310Loop.ContMode.CM_VOLADD
                                     'Change to Vol Assign and Set Pump Assign
                                     moController.Loops(B).ControlMode = clsB310Loop.ContMode.CM_VOLADD
                                     moController.Loops(B).PumpAssign = 6
                                     Call ScadaPort.SaveDBValue(moController, B, "PumpAsgn", "6", False)
-                                Case 20
+                                Case clsB310Loop.ContMode.CM_VOLHRV
                                     'Change to Vol Return and Set Pump Assign
                                     moController.Loops(B).ControlMode = clsB310Loop.ContMode.CM_VOLHRV
                                     moController.Loops(B).PumpAssign = 7
@@ -1246,19 +1244,19 @@ Friend Class clsB310ModbusSlv
                     'Save Output Action
                     If CInt(moController.Loops(B).OutputAction) <> Data Then
                         Select Case Data
-                            Case 0
+                            Case clsB310Loop.Action.AC_DIRECT
                                 moController.Loops(B).OutputAction = clsB310Loop.Action.AC_DIRECT
-                            Case 1
+                            Case clsB310Loop.Action.AC_DIRECT_W_EN
                                 moController.Loops(B).OutputAction = clsB310Loop.Action.AC_DIRECT_W_EN
-                            Case 2
+                            Case clsB310Loop.Action.AC_REVERSE
                                 moController.Loops(B).OutputAction = clsB310Loop.Action.AC_REVERSE
-                            Case 3
+                            Case clsB310Loop.Action.AC_CENTER_OFF
                                 moController.Loops(B).OutputAction = clsB310Loop.Action.AC_CENTER_OFF
-                            Case 4
+                            Case clsB310Loop.Action.AC_2CH_DIRECT
                                 moController.Loops(B).OutputAction = clsB310Loop.Action.AC_2CH_DIRECT
-                            Case 5
+                            Case clsB310Loop.Action.AC_2CH_COMP
                                 moController.Loops(B).OutputAction = clsB310Loop.Action.AC_2CH_COMP
-                            Case 6
+                            Case clsB310Loop.Action.AC_2CH_OVERLP
                                 moController.Loops(B).OutputAction = clsB310Loop.Action.AC_2CH_OVERLP
                         End Select
                         Call ScadaPort.SaveDBValue(moController, B, "OutputAction", Data, True)

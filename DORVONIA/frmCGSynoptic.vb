@@ -91,7 +91,7 @@ Public Class frmCGSynoptic
     Private Sub SetupGauges()
 
         Dim Gauge As SynLoop
-        Dim gZ As Integer
+        Dim iPos As Integer
         Dim lp As String
         Dim i As Integer
 
@@ -111,8 +111,8 @@ Public Class frmCGSynoptic
                 If lp = "OVLMIX" Then lp = "OVLAIR"
 
                 For i = 0 To 31
-                    gZ = InStr(UCase(goLoops(0, i).LpName), lp)
-                    If gZ = 1 Then
+                    iPos = InStr(UCase(goLoops(0, i).LpName), lp)
+                    If iPos = 1 Then
                         Gauge.LpNum = i
                         Exit For
                     End If
@@ -133,7 +133,7 @@ Public Class frmCGSynoptic
         Dim Gauge As SynLoop
         Dim HeaterLoopNum As Integer
         Dim MotorLoopNum As Integer
-        Dim lpnum, gZ As Integer
+        Dim lpnum, i As Integer
         Dim lp As String
         Dim VisibleChanged As Boolean = False
 
@@ -152,10 +152,10 @@ Public Class frmCGSynoptic
         End If
 
         HeaterLoopNum = -1
-        For gZ = 0 To 31
-            lp = UCase(goLoops(0, gZ).LpName)
+        For i = 0 To 31
+            lp = UCase(goLoops(0, i).LpName)
             If InStr(lp, "TEMP") = 1 Then
-                HeaterLoopNum = gZ
+                HeaterLoopNum = i
                 Exit For
             End If
         Next
@@ -173,10 +173,10 @@ Public Class frmCGSynoptic
         SynHeater1.Refresh()
 
         MotorLoopNum = -1
-        For gZ = 0 To 31
-            lp = UCase(goLoops(0, gZ).LpName)
+        For i = 0 To 31
+            lp = UCase(goLoops(0, i).LpName)
             If InStr(lp, "AGIT") = 1 Then
-                MotorLoopNum = gZ
+                MotorLoopNum = i
                 Exit For
             End If
         Next

@@ -132,7 +132,7 @@ Public Class clsPhase
         ReDim mOutPcts(NumOutputs - 1)       'Allocate array for output pcts
 
         For I = 0 To NumOutputs - 1         'Set default modes to follow control loop
-            mOutModes(I) = CStr("Def")
+            mOutModes(I) = "Def"
             mOutPcts(I) = 0
         Next 'I
     End Sub
@@ -151,7 +151,7 @@ Public Class clsPhase
             ReDim Preserve mOutModes(LastOutNum - 1)
             ReDim Preserve mOutPcts(LastOutNum - 1)
             For I = MaxIdx To LastOutNum - 1
-                mOutModes(I) = CStr("Def")
+                mOutModes(I) = "Def"
                 mOutPcts(I) = 0
             Next
         End If
@@ -179,7 +179,7 @@ Public Class clsOutputCtrl
 
     Sub ReleaseOutput()
         'Release output from control by the sequence
-        Dim Mod0 As clsB310HdwModule
+        Dim oModule As clsB310HdwModule
 
         ' While any maintenance mode is set, the sequence cannot touch the output, and OutState
         ' keeps its previous value.
@@ -191,16 +191,16 @@ Public Class clsOutputCtrl
         ' "Def" even when no hardware call was made.
         mCurrOutState = "Def"
         If Not moCtrlr Is Nothing Then
-            Mod0 = moCtrlr.HdwModules(mOutMod)
-            If Not Mod0 Is Nothing Then
-                Mod0.ReleaseSPWM(mOutDev)
+            oModule = moCtrlr.HdwModules(mOutMod)
+            If Not oModule Is Nothing Then
+                oModule.ReleaseSPWM(mOutDev)
             End If
         End If
 
     End Sub
 
     Sub OverrideOutput()
-        Dim Mod0 As clsB310HdwModule
+        Dim oModule As clsB310HdwModule
 
         If mMaintMode <> 0 Then Exit Sub    'Hands off in maint mode
         If mOutMod < 0 Then Exit Sub
@@ -209,11 +209,11 @@ Public Class clsOutputCtrl
         ' OutState becomes "Ovr" even if no controller or module is present.
         mCurrOutState = "Ovr"
         If Not moCtrlr Is Nothing Then
-            Mod0 = moCtrlr.HdwModules(mOutMod)
-            If Not Mod0 Is Nothing Then
+            oModule = moCtrlr.HdwModules(mOutMod)
+            If Not oModule Is Nothing Then
                 ' Sends the Period and Duty held at this moment. Changing them later does not
                 ' reach the hardware until this runs again.
-                Mod0.OverrideSPWM(mOutDev, mPeriod, mDuty)
+                oModule.OverrideSPWM(mOutDev, mPeriod, mDuty)
             End If
         End If
 

@@ -45,9 +45,9 @@
 #define PURGE_RXABORT 2
 #define PURGE_RXCLEAR 8
 
-typedef struct { int32_t Internal, InternalHigh, Offset, OffsetHigh, hEvent; } OVL;
+typedef struct { int32_t Internal, InternalHigh, Offset, OffsetHigh, hEvent; } OVERLAPPED;
 typedef struct { uint32_t ReadIntervalTimeout, ReadTotalTimeoutMultiplier, ReadTotalTimeoutConstant,
-                 WriteTotalTimeoutMultiplier, WriteTotalTimeoutConstant; } CTO;
+                 WriteTotalTimeoutMultiplier, WriteTotalTimeoutConstant; } COMMTIMEOUTS;
 #pragma pack(push, 1)
 typedef struct { int32_t DCBlength, BaudRate, Bits1; int16_t wReserved, XonLim, XoffLim;
                  uint8_t ByteSize, Parity, StopBits, XonChar, XoffChar, ErrorChar, EofChar, EvtChar;
@@ -62,12 +62,12 @@ typedef struct {
     /* port */
     int fd, com, eof, lines;
     DCB dcb;
-    CTO to;
+    COMMTIMEOUTS to;
     /* the pending overlapped read of a port */
     int rd_pending;
     unsigned char *rd_buf;
     uint32_t rd_n, rd_got;
-    OVL *rd_ovl;
+    OVERLAPPED *rd_ovl;
     int32_t rd_event;
     int64_t rd_end, rd_last; /* total deadline (-1 none), time of the last byte (ms) */
 } H;
@@ -256,7 +256,7 @@ int32_t BuildCommDCB(const char *def, DCB *d) {
     return ok ? 1 : fail(ERROR_INVALID_PARAMETER, 0);
 }
 
-int32_t SetCommTimeouts(int32_t h, CTO *t) {
+int32_t SetCommTimeouts(int32_t h, COMMTIMEOUTS *t) {
     pthread_mutex_lock(&mu);
     H *p = get(h, H_PORT);
     if (p) p->to = *t;
@@ -309,7 +309,7 @@ int32_t PurgeComm(int32_t h, int32_t flags) {
     return p ? 1 : fail(ERROR_INVALID_HANDLE, 0);
 }
 
-int32_t ReadFile(int32_t h, unsigned char *buf, int32_t n, int32_t *nread, OVL *ovl) {
+int32_t ReadFile(int32_t h, unsigned char *buf, int32_t n, int32_t *nread, OVERLAPPED *ovl) {
     pthread_mutex_lock(&mu);
     H *p = get(h, H_PORT);
     if (!p || n < 0) { pthread_mutex_unlock(&mu); return fail(p ? ERROR_INVALID_PARAMETER : ERROR_INVALID_HANDLE, 0); }
@@ -322,7 +322,7 @@ int32_t ReadFile(int32_t h, unsigned char *buf, int32_t n, int32_t *nread, OVL *
     p->rd_event = ovl ? ovl->hEvent : 0;
     if (ovl) { ovl->Internal = 0x103; ovl->InternalHigh = 0; set_event(p->rd_event, 0); }
     int64_t now = now_ms();
-    CTO t = p->to;
+    COMMTIMEOUTS t = p->to;
     if (t.ReadIntervalTimeout == MAXDWORD && !t.ReadTotalTimeoutMultiplier && !t.ReadTotalTimeoutConstant)
         p->rd_end = now;    /* return at once with what has arrived */
     else if (t.ReadTotalTimeoutMultiplier || t.ReadTotalTimeoutConstant)
@@ -336,7 +336,7 @@ int32_t ReadFile(int32_t h, unsigned char *buf, int32_t n, int32_t *nread, OVL *
     return done ? 1 : fail(ERROR_IO_PENDING, 0);
 }
 
-int32_t WriteFile(int32_t h, const unsigned char *buf, int32_t n, int32_t *nwritten, OVL *ovl) {
+int32_t WriteFile(int32_t h, const unsigned char *buf, int32_t n, int32_t *nwritten, OVERLAPPED *ovl) {
     pthread_mutex_lock(&mu);
     H *p = get(h, H_PORT);
     if (!p || n < 0) { pthread_mutex_unlock(&mu); return fail(p ? ERROR_INVALID_PARAMETER : ERROR_INVALID_HANDLE, 0); }
@@ -355,7 +355,7 @@ int32_t WriteFile(int32_t h, const unsigned char *buf, int32_t n, int32_t *nwrit
     return 1;
 }
 
-int32_t GetOverlappedResult(int32_t h, OVL *ovl, int32_t *n, int32_t wait) {
+int32_t GetOverlappedResult(int32_t h, OVERLAPPED *ovl, int32_t *n, int32_t wait) {
     pthread_mutex_lock(&mu);
     H *p = get(h, H_PORT);
     if (!p) { pthread_mutex_unlock(&mu); return fail(ERROR_INVALID_HANDLE, 0); }

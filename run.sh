@@ -24,9 +24,11 @@ case "${1:-}" in
         build
         cd bin
         # In a network namespace of their own the tests reach loopback only (the host name's
-        # first address, where TCPSCADAComm listens, is then 127.0.0.1).
+        # first address, where TCPSCADAComm listens, is then 127.0.0.1). Their Xvfb takes any
+        # client (-ac): xvfb-run's cookie is filed under the host name, and a machine whose host
+        # name is set after the start refuses it.
         unshare -n sh -c 'ip link set lo up && exec "$@"' sh \
-            xvfb-run -a mono "$XUNIT" Tests.dll -noshadow ${2:+-method "$2"} ;;
+            xvfb-run -a -s "-ac -screen 0 1280x1024x24" mono "$XUNIT" Tests.dll -noshadow ${2:+-method "$2"} ;;
     start)
         build
         exec 9>&-
